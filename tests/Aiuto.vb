@@ -72,26 +72,30 @@ Friend Module Aiuto
     ''' </summary>
     Friend Function Clicca(ByVal pulsante As Button, ParamArray risposte() As Object) As Integer
         Dim Coda As New Queue(Of Object)(risposte)
-        Dim Risposti As Integer = 0
         Dim Visti As New HashSet(Of Form)
-        Dim Orologio As New Timer With {.Interval = 200}
-        AddHandler Orologio.Tick,
-            Sub()
-                Dim Dialogo As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso Not Visti.Contains(f))
-                If Dialogo Is Nothing OrElse Coda.Count = 0 Then Return
-                Visti.Add(Dialogo)
-                Risposti += 1
-                Dim Risposta As Object = Coda.Dequeue()
-                If TypeOf Risposta Is DialogResult Then
-                    Dialogo.DialogResult = CType(Risposta, DialogResult)
-                Else
-                    CType(Risposta, Action(Of Form))(Dialogo)
-                End If
-            End Sub
-        Orologio.Start()
-        pulsante.PerformClick()
-        Orologio.Dispose()
-        Return Risposti
+        Dim Esegui As Action(Of Action) = Nothing
+        ' An action may open dialogs of its own: a new Timer answers them while it runs.
+        Esegui = Sub(azione)
+                     Using Orologio As New Timer With {.Interval = 200}
+                         AddHandler Orologio.Tick,
+                             Sub()
+                                 Dim Dialogo As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso Not Visti.Contains(f))
+                                 If Dialogo Is Nothing OrElse Coda.Count = 0 Then Return
+                                 Visti.Add(Dialogo)
+                                 Dim Risposta As Object = Coda.Dequeue()
+                                 If TypeOf Risposta Is DialogResult Then
+                                     Dialogo.DialogResult = CType(Risposta, DialogResult)
+                                 Else
+                                     Orologio.Stop()
+                                     Esegui(Sub() CType(Risposta, Action(Of Form))(Dialogo))
+                                 End If
+                             End Sub
+                         Orologio.Start()
+                         azione()
+                     End Using
+                 End Sub
+        Esegui(AddressOf pulsante.PerformClick)
+        Return risposte.Length - Coda.Count
     End Function
 
 End Module
