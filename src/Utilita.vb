@@ -750,11 +750,11 @@ Public Class Utilita
                 SpeRow += 1
                 For Each diretory As String In Directory.GetDirectories(ConfigurazioniSoftware.PercorsoFilesDB)
                     ' InStrRev is 1-based and Substring is 0-based, so the position of the last
-                    ' backslash is exactly where the folder name starts. For "C:\Db\15", InStrRev
-                    ' gives 6 and Substring(6) gives "15". Only folders with a numeric name are
-                    ' read as years.
-                    If IsNumeric(diretory.Substring(InStrRev(diretory, "\"))) Then
-                        Dim Year As Integer = CInt(diretory.Substring(InStrRev(diretory, "\")))
+                    ' path separator, the one GetDirectories joins with, is exactly where the
+                    ' folder name starts. For "/Db/15", InStrRev gives 4 and Substring(4) gives
+                    ' "15". Only folders with a numeric name are read as years.
+                    If IsNumeric(diretory.Substring(InStrRev(diretory, Path.DirectorySeparatorChar))) Then
+                        Dim Year As Integer = CInt(diretory.Substring(InStrRev(diretory, Path.DirectorySeparatorChar)))
                         ' Only files whose names start with GestioneEntrate or GestioneSpese, in
                         ' any case, are read. Other files in a year folder are skipped.
                         For Each fileDati As String In Directory.GetFiles(diretory)
