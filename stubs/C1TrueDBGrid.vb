@@ -17,10 +17,7 @@ Namespace C1.Win.C1TrueDBGrid
         End Sub
 
         ''' <summary>None takes the horizontal bar away; Always and Automatic leave it to the grid.</summary>
-        Public Property Style As ScrollBarStyleEnum
-            Get
-                Return If(Griglia.ScrollBars And ScrollBars.Horizontal, ScrollBarStyleEnum.Automatic, ScrollBarStyleEnum.None)
-            End Get
+        Public WriteOnly Property Style As ScrollBarStyleEnum
             Set(ByVal value As ScrollBarStyleEnum)
                 If value = ScrollBarStyleEnum.None Then
                     Griglia.ScrollBars = Griglia.ScrollBars And Not ScrollBars.Horizontal
