@@ -1,5 +1,3 @@
-Imports System.Xml.Serialization
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -18,26 +16,13 @@ Friend Module Aiuto
         Return New ConfigurazioniSoftware(NuovaCartella())
     End Function
 
-    Friend Sub ScriviXml(Of T)(ByVal percorso As String, ByVal valore As T)
-        Directory.CreateDirectory(Path.GetDirectoryName(percorso))
-        Using Flusso As FileStream = File.Create(percorso)
-            Call New XmlSerializer(GetType(T)).Serialize(Flusso, valore)
-        End Using
-    End Sub
-
-    Friend Function LeggiXml(Of T)(ByVal percorso As String) As T
-        Using Flusso As FileStream = File.OpenRead(percorso)
-            Return CType(New XmlSerializer(GetType(T)).Deserialize(Flusso), T)
-        End Using
-    End Function
-
     ''' <summary>Writes one month file of expenses of the archive in use, one record a description.</summary>
     Friend Sub ScriviSpese(ByVal cfg As ConfigurazioniSoftware, ByVal anno As Integer, ByVal mese As Integer, ParamArray descrizioni() As String)
-        ScriviXml(FileMese(cfg, "GestioneSpese", anno, mese), descrizioni.Select(Function(d) New SpesaClass With {.Data = New Date(anno, mese, 1), .Descrizione = d, .Consuntivo = 10}).ToList())
+        FileXml.Scrivi(FileMese(cfg, "GestioneSpese", anno, mese), descrizioni.Select(Function(d) New SpesaClass With {.Data = New Date(anno, mese, 1), .Descrizione = d, .Consuntivo = 10}).ToList())
     End Sub
 
     Friend Sub ScriviEntrate(ByVal cfg As ConfigurazioniSoftware, ByVal anno As Integer, ByVal mese As Integer, ParamArray descrizioni() As String)
-        ScriviXml(FileMese(cfg, "GestioneEntrate", anno, mese), descrizioni.Select(Function(d) New EntrataClass With {.Data = New Date(anno, mese, 1), .Descrizione = d, .Consuntivo = 20}).ToList())
+        FileXml.Scrivi(FileMese(cfg, "GestioneEntrate", anno, mese), descrizioni.Select(Function(d) New EntrataClass With {.Data = New Date(anno, mese, 1), .Descrizione = d, .Consuntivo = 20}).ToList())
     End Sub
 
     Friend Function FileMese(ByVal cfg As ConfigurazioniSoftware, ByVal prefisso As String, ByVal anno As Integer, ByVal mese As Integer) As String

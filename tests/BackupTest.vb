@@ -4,7 +4,7 @@ Public Class BackupTest
     ''' <summary>Archives 0 and 2, each with records, and a folder chosen for the backup.</summary>
     Private Shared Function DueArchivi() As ConfigurazioniSoftware
         Dim cfg As ConfigurazioniSoftware = NuovaConfigurazione()
-        ScriviXml(New Archivi With {.ConfigurazioniSoftware = cfg}.FileArchivio, New List(Of ArchivioClass) From {
+        FileXml.Scrivi(New Archivi With {.ConfigurazioniSoftware = cfg}.FileArchivio, New List(Of ArchivioClass) From {
                   New ArchivioClass With {.ID = 0, .Descrizione = "Casa"}, New ArchivioClass With {.ID = 2, .Descrizione = "Mare"}})
         ScriviSpese(cfg, 2025, 1, "luce")
         cfg.CurrentArchiveID = 2

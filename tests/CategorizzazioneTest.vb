@@ -2,11 +2,11 @@
 Public Class CategorizzazioneTest
 
     Private Shared Sub Scrivi(Of T As {MovimentoClass, New})(ByVal cfg As ConfigurazioniSoftware, ByVal prefisso As String, ByVal anno As Integer, ParamArray voci() As String)
-        ScriviXml(FileMese(cfg, prefisso, anno, 1), voci.Select(Function(v) New T With {.Data = New Date(anno, 1, 1), .Descrizione = v.Split("|"c)(0), .Categoria = v.Split("|"c)(1)}).ToList())
+        FileXml.Scrivi(FileMese(cfg, prefisso, anno, 1), voci.Select(Function(v) New T With {.Data = New Date(anno, 1, 1), .Descrizione = v.Split("|"c)(0), .Categoria = v.Split("|"c)(1)}).ToList())
     End Sub
 
     Private Shared Function Leggi(Of T As MovimentoClass)(ByVal cfg As ConfigurazioniSoftware, ByVal prefisso As String, ByVal anno As Integer) As String
-        Return String.Join(" ", LeggiXml(Of List(Of T))(FileMese(cfg, prefisso, anno, 1)).Select(Function(m) m.Descrizione & "|" & m.Categoria))
+        Return String.Join(" ", FileXml.Leggi(Of List(Of T))(FileMese(cfg, prefisso, anno, 1)).Select(Function(m) m.Descrizione & "|" & m.Categoria))
     End Function
 
     ''' <summary>The grid's rows as description|category|count.</summary>
@@ -45,7 +45,7 @@ Public Class CategorizzazioneTest
         Scrivi(Of EntrataClass)(cfg, "GestioneEntrate", 2025, "Stipendio|Lavoro")
         Call New SpeseUtilizzate With {.ConfigurazioniSoftware = cfg}.RiccorrenzeRecalculateAll()
         Call New EntrateUtilizzate With {.ConfigurazioniSoftware = cfg}.RiccorrenzeRecalculateAll()
-        ScriviXml(cfg.PercorsoFilesDB & "MovimentiConfigura.xml", New List(Of MovimentoConfiguratoClass) From {
+        FileXml.Scrivi(cfg.PercorsoFilesDB & "MovimentiConfigura.xml", New List(Of MovimentoConfiguratoClass) From {
                   New MovimentoConfiguratoClass With {.Tipo = TipoMovimentoClass.Spesa, .Descrizione = "Affitto"},
                   New MovimentoConfiguratoClass With {.Tipo = TipoMovimentoClass.Spesa, .Descrizione = "GAS"},
                   New MovimentoConfiguratoClass With {.Tipo = TipoMovimentoClass.Entrata, .Descrizione = "Pensione"}})
@@ -97,7 +97,7 @@ Public Class CategorizzazioneTest
         Assert.Equal("luce|Casa gas|", Leggi(Of SpesaClass)(cfg, "GestioneSpese", 2024))
         Assert.Equal("luce|Vecchia luce|Casa", Leggi(Of SpesaClass)(cfg, "GestioneSpese", 2025))
         Assert.Equal("gas||1 luce|Casa|3", Dopo)
-        Dim Categorie = LeggiXml(Of List(Of RicorrenzaClass))(New CategorieSpeseUtilizzate With {.ConfigurazioniSoftware = cfg}.FileArchivio)
+        Dim Categorie = FileXml.Leggi(Of List(Of RicorrenzaClass))(New CategorieSpeseUtilizzate With {.ConfigurazioniSoftware = cfg}.FileArchivio)
         Assert.Equal("Casa=2", String.Join(" ", Categorie.Select(Function(r) r.Descrizione & "=" & r.Ricorrenze)))
     End Sub
 
@@ -116,7 +116,7 @@ Public Class CategorizzazioneTest
                              Pulsante(f, cfg, 19).PerformClick()
                          End Sub, DialogResult.OK)
         Assert.Equal("premio|Extra premio|Extra stipendio|", Leggi(Of EntrataClass)(cfg, "GestioneEntrate", 2025))
-        Dim Categorie = LeggiXml(Of List(Of RicorrenzaClass))(Tabella.FileArchivio)
+        Dim Categorie = FileXml.Leggi(Of List(Of RicorrenzaClass))(Tabella.FileArchivio)
         Assert.Equal("Extra=2", String.Join(" ", Categorie.Select(Function(r) r.Descrizione & "=" & r.Ricorrenze)))
     End Sub
 

@@ -6,16 +6,16 @@ Public Class EsportazioneTest
     <Fact>
     Public Sub Export_WritesOneSheetPerArchiveWithEveryRecord()
         Dim Dati As String = NuovaCartella()
-        ScriviXml(Path.Combine(Dati, "Archivi.xml"), New List(Of ArchivioClass) From {
+        FileXml.Scrivi(Path.Combine(Dati, "Archivi.xml"), New List(Of ArchivioClass) From {
                   New ArchivioClass With {.ID = 0, .Descrizione = "Casa"}, New ArchivioClass With {.ID = 2, .Descrizione = "Mare"}})
-        ScriviXml(Path.Combine(Dati, "Utente.xml"), New UtenteClass With {.Mail = "mario@example.com"})
+        FileXml.Scrivi(Path.Combine(Dati, "Utente.xml"), New UtenteClass With {.Mail = "mario@example.com"})
         Directory.CreateDirectory(Path.Combine(Dati, "Dati2"))
         Dim cfg As New ConfigurazioniSoftware(Dati)
-        ScriviXml(cfg.PercorsoFilesDB & "MovimentiConfigura.xml", New List(Of MovimentoConfiguratoClass) From {
+        FileXml.Scrivi(cfg.PercorsoFilesDB & "MovimentiConfigura.xml", New List(Of MovimentoConfiguratoClass) From {
                   New MovimentoConfiguratoClass With {.Codice = 7, .Descrizione = "affitto", .Importo = 500, .DataInizio = New Date(2024, 1, 5), .DataFineSeleziona = 1, .DataFine = New Date(2026, 12, 31)}})
-        ScriviXml(FileMese(cfg, "GestioneSpese", 2024, 3), New List(Of SpesaClass) From {
+        FileXml.Scrivi(FileMese(cfg, "GestioneSpese", 2024, 3), New List(Of SpesaClass) From {
                   New SpesaClass With {.Data = New Date(2024, 3, 9), .Descrizione = "affitto", .Categoria = "Casa", .Consuntivo = 500, .Pagato = True, .Codice = 7, .Preventivo = 480}})
-        ScriviXml(FileMese(cfg, "GestioneEntrate", 2025, 11), New List(Of EntrataClass) From {
+        FileXml.Scrivi(FileMese(cfg, "GestioneEntrate", 2025, 11), New List(Of EntrataClass) From {
                   New EntrataClass With {.Data = New Date(2025, 11, 27), .Descrizione = "stipendio", .Consuntivo = 1500}})
 
         Using Finestra As Utilita.Utilita = ApriUtilita(cfg)

@@ -10,8 +10,8 @@ Public Class InvioTest
     <Fact>
     Public Sub Upload_SendsEveryArchiveToAFreeFolder()
         Dim Dati As String = NuovaCartella()
-        ScriviXml(Path.Combine(Dati, "Archivi.xml"), New List(Of ArchivioClass) From {New ArchivioClass With {.ID = 2, .Descrizione = "Mare"}})
-        ScriviXml(Path.Combine(Dati, "Utente.xml"), New UtenteClass With {.Mail = "Mario.Rossi@example.com"})
+        FileXml.Scrivi(Path.Combine(Dati, "Archivi.xml"), New List(Of ArchivioClass) From {New ArchivioClass With {.ID = 2, .Descrizione = "Mare"}})
+        FileXml.Scrivi(Path.Combine(Dati, "Utente.xml"), New UtenteClass With {.Mail = "Mario.Rossi@example.com"})
         Dim cfg As New ConfigurazioniSoftware(Dati)
         ScriviSpese(cfg, 2025, 1, "luce")
         cfg.CurrentArchiveID = 2
