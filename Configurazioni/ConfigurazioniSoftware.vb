@@ -51,10 +51,12 @@ Public Class ConfigurazioniSoftware
     ''' <summary>Reads the options file (OpzioniClass.NomeXml) and the user file (UtenteClass.NomeXml) of the data folder.</summary>
     Public Sub New(ByVal cartellaDati As String)
         Me.CartellaDati = cartellaDati
-        CurrentOptions = FileXml.Leggi(Of OpzioniClass)(Path.Combine(cartellaDati, OpzioniClass.NomeXml))
-        CurrentOptions.Percorso = Path.Combine(cartellaDati, OpzioniClass.NomeXml)
-        CurrentUser = FileXml.Leggi(Of UtenteClass)(Path.Combine(cartellaDati, UtenteClass.NomeXml))
-        CurrentUser.HasData = File.Exists(Path.Combine(cartellaDati, UtenteClass.NomeXml))
+        Dim FileOpzioni As String = Path.Combine(cartellaDati, OpzioniClass.NomeXml)
+        Dim FileUtente As String = Path.Combine(cartellaDati, UtenteClass.NomeXml)
+        CurrentOptions = FileXml.Leggi(Of OpzioniClass)(FileOpzioni)
+        CurrentOptions.Percorso = FileOpzioni
+        CurrentUser = FileXml.Leggi(Of UtenteClass)(FileUtente)
+        CurrentUser.HasData = File.Exists(FileUtente)
     End Sub
 
     ''' <summary>Data folder of the archive in use, ending with the path separator: Dati for archive 0, DatiN for archive N.</summary>

@@ -104,13 +104,14 @@ Public Class GestioneWeb
         ''' what is sent.
         ''' </summary>
         Public Function Upload(ByVal locale As String, ByVal remoto As String, ByVal filtro As String, ParamArray opzioni() As Object) As Boolean
+            Dim Destinazione As String = remoto.TrimEnd("/"c) & "/"
             Try
-                Web.CreaCartella(remoto)
+                Web.CreaCartella(Destinazione)
                 For Each FileLocale As String In IO.Directory.GetFiles(locale, filtro)
-                    Web.Invia(FileLocale, remoto.TrimEnd("/"c) & "/" & Path.GetFileName(FileLocale))
+                    Web.Invia(FileLocale, Destinazione & Path.GetFileName(FileLocale))
                 Next
                 For Each Cartella As String In IO.Directory.GetDirectories(locale)
-                    If Not Upload(Cartella, remoto.TrimEnd("/"c) & "/" & Path.GetFileName(Cartella), filtro) Then Return False
+                    If Not Upload(Cartella, Destinazione & Path.GetFileName(Cartella), filtro) Then Return False
                 Next
                 Return True
             Catch ex As WebException
