@@ -27,6 +27,8 @@ Public Class Categorizzazione
     Private ReadOnly btnRicalcola As New Configurazioni.MyButton(1)
 
     Private dtCategorieGrid As DataTable = New DataTable()
+    ' The type whose rows the grid holds, which OK writes back, whatever the combo shows since.
+    Private tipoCaricato As Integer
     Private ReadOnly gridCategorie As New Configurazioni.MyDataGrid
 
     Private ReadOnly gridCategorie_colMovimentoDescrizione As New Configurazioni.MyDataGridTextColumn
@@ -274,8 +276,8 @@ Public Class Categorizzazione
             .Add("Ricorrenze", GetType(Integer))
         End With
 
-
-        If DirectCast(Me.cmbTipo.SelectedValue, Integer) = 0 Then
+        Me.tipoCaricato = DirectCast(Me.cmbTipo.SelectedValue, Integer)
+        If Me.tipoCaricato = 0 Then
             'SPESE
 
             For Each sp In GestioneSpeseUtilizzate.Load(False)
@@ -382,16 +384,16 @@ Public Class Categorizzazione
             ' Rows with a blank category are skipped, so clearing a cell never clears a
             ' category on stored records. If a description appears twice, the first row wins.
             If drvw("Categoria") IsNot DBNull.Value AndAlso drvw("Categoria").ToString.TrimEnd.Length > 0 Then
-                ' Keys are lowercased with trailing blanks removed, the same way each stored
+                ' Keys are lowercased with surrounding blanks removed, the same way each stored
                 ' record's description is looked up below. Both sides must be normalised alike
                 ' or records stop matching.
-                If Not categorie.ContainsKey(drvw("Descrizione").ToString.ToLower.TrimEnd) Then
-                    categorie.Add(drvw("Descrizione").ToString.ToLower.TrimEnd, drvw("Categoria").ToString.TrimEnd)
+                If Not categorie.ContainsKey(drvw("Descrizione").ToString.ToLower.Trim) Then
+                    categorie.Add(drvw("Descrizione").ToString.ToLower.Trim, drvw("Categoria").ToString.TrimEnd)
                 End If
             End If
         Next
 
-        If DirectCast(Me.cmbTipo.SelectedValue, Integer) = 0 Then
+        If Me.tipoCaricato = 0 Then
             ' spese
             Dim GestioneSpese As New Spese
             GestioneSpese.ConfigurazioniSoftware = Me.ConfigurazioniSoftware
@@ -411,7 +413,7 @@ Public Class Categorizzazione
                         ' touched. When it is checked, records that already have one are
                         ' overwritten too.
                         If Me.chkCategorizzaAncheGiaAssegnate.Checked OrElse sp.Categoria.Length = 0 Then
-                            If categorie.ContainsKey(sp.Descrizione.ToLower.TrimEnd) Then
+                            If categorie.ContainsKey(sp.Descrizione.ToLower.Trim) Then
                                 ' The old category is copied into the removal list before the
                                 ' next assignment overwrites it. If the overwrite ran first,
                                 ' the new category would be recorded for removal instead.
@@ -422,7 +424,7 @@ Public Class Categorizzazione
                                     spesa_RemoveRicorrenza.Categoria = sp.Categoria
                                     spese_RemoveRicorrenza.Add(spesa_RemoveRicorrenza)
                                 End If
-                                sp.Categoria = categorie(sp.Descrizione.ToLower.TrimEnd)
+                                sp.Categoria = categorie(sp.Descrizione.ToLower.Trim)
                                 spese.Add(sp)
                             End If
                         End If
@@ -458,7 +460,7 @@ Public Class Categorizzazione
                 Else
                     For Each en In GestioneEntrate.Load(1, CInt(cDir), 12, CInt(cDir), True, True)
                         If Me.chkCategorizzaAncheGiaAssegnate.Checked OrElse en.Categoria.Length = 0 Then
-                            If categorie.ContainsKey(en.Descrizione.ToLower.TrimEnd) Then
+                            If categorie.ContainsKey(en.Descrizione.ToLower.Trim) Then
                                 If en.Categoria.Length > 0 Then
                                     Dim entrata_RemoveRicorrenza As EntrataClass = New EntrataClass
                                     entrata_RemoveRicorrenza.Descrizione = en.Descrizione
@@ -466,7 +468,7 @@ Public Class Categorizzazione
                                     entrate_RemoveRicorrenza.Add(entrata_RemoveRicorrenza)
                                 End If
 
-                                en.Categoria = categorie(en.Descrizione.ToLower.TrimEnd)
+                                en.Categoria = categorie(en.Descrizione.ToLower.Trim)
                                 entrate.Add(en)
                             End If
                         End If

@@ -274,7 +274,7 @@ Public Class Utilita
         btnInvioArchivio.Left = btnBackup.Left
         btnExportComplete.Left = btnBackup.Left
         btnAnnulla.Left = panelBilanci.Left + panelBilanci.Width - btnAnnulla.Width
-        btnOK.Left = CInt(panelBilanci.Left + (panelBilanci.Left + panelBilanci.Width - btnOK.Width) / 2)
+        btnOK.Left = CInt((panelBilanci.Width - btnOK.Width) / 2)
 
         ' The form width is the right edge of btnAnnulla plus a margin of 20 scaled by the screen
         ' factor. The height is its bottom edge plus 45 scaled. With both factors at 2, the
@@ -377,7 +377,7 @@ Public Class Utilita
                     For Each DirEntry As String In dirSubEntries
                         Dim FileSubEntries() As String = Directory.GetFiles(DirEntry)
                         For Each FileEntry As String In FileSubEntries
-                            If Path.GetFileName(FileEntry).Substring(0, 15).ToUpper = "GESTIONEENTRATE" OrElse Path.GetFileName(FileEntry).Substring(0, 13).ToUpper = "GESTIONESPESE" Then
+                            If Path.GetFileName(FileEntry).ToUpper.StartsWith("GESTIONEENTRATE") OrElse Path.GetFileName(FileEntry).ToUpper.StartsWith("GESTIONESPESE") Then
                                 FunzioniFiles.File.Delete(FileEntry)
                             End If
                         Next
@@ -537,9 +537,11 @@ Public Class Utilita
                         End If
                         ' Each archive's data folder is emptied and then refilled from the backup.
                         ' For archive ID 3 the source is "Dati3" in the chosen folder; for ID 0 it
-                        ' is just "Dati".
-                        FunzioniFiles.Directory.Delete(ConfigurazioniSoftware.PercorsoFilesDB)
-                        FunzioniFiles.Directory.Copy(DirDati, ConfigurazioniSoftware.PercorsoFilesDB)
+                        ' is just "Dati". An archive with no folder in the backup is left as it is.
+                        If FunzioniFiles.Directory.TestaEsistenza(DirDati) Then
+                            FunzioniFiles.Directory.Delete(ConfigurazioniSoftware.PercorsoFilesDB)
+                            FunzioniFiles.Directory.Copy(DirDati, ConfigurazioniSoftware.PercorsoFilesDB)
+                        End If
                     Next
                     ConfigurazioniSoftware.CurrentArchiveID = ActID
                     MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(176), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -592,6 +594,7 @@ Public Class Utilita
 
                     Dim GestioneArchivi As New Archivi
                     GestioneArchivi.ConfigurazioniSoftware = ConfigurazioniSoftware
+                    Dim ActID As Integer = ConfigurazioniSoftware.CurrentArchiveID
                     Dim Archiviolist As List(Of ArchivioClass) = GestioneArchivi.Load(True, False)
                     For Each Archivio As ArchivioClass In Archiviolist
                         ConfigurazioniSoftware.CurrentArchiveID = Archivio.ID
@@ -614,6 +617,7 @@ Public Class Utilita
                             Exit For
                         End If
                     Next
+                    ConfigurazioniSoftware.CurrentArchiveID = ActID
 
                     FunzioniWeb.Close()
 
@@ -680,6 +684,7 @@ Public Class Utilita
         Dim EntIncID As Integer = EntConID + 1
         Dim SpeColsOffSet As Integer = 9
 
+        Dim ActID As Integer = ConfigurazioniSoftware.CurrentArchiveID
         For Each Archivio As ArchivioClass In GestioneArchivi.Load(True, False)
             ConfigurazioniSoftware.CurrentArchiveID = Archivio.ID
             sheetIndex += 1
@@ -758,7 +763,7 @@ Public Class Utilita
                         ' Only files whose names start with GestioneEntrate or GestioneSpese, in
                         ' any case, are read. Other files in a year folder are skipped.
                         For Each fileDati As String In Directory.GetFiles(diretory)
-                            If Path.GetFileName(fileDati).Substring(0, 15).ToUpper = "GESTIONEENTRATE" Then
+                            If Path.GetFileName(fileDati).ToUpper.StartsWith("GESTIONEENTRATE") Then
                                 ' Income file names are "GestioneEntrate " followed by a
                                 ' two-character month, so the month starts at index 16 (15 letters
                                 ' and a space). "GestioneEntrate 07.xml" gives 7.
@@ -776,7 +781,7 @@ Public Class Utilita
                                     End If
                                     EntRow += 1
                                 Next
-                            ElseIf Path.GetFileName(fileDati).Substring(0, 13).ToUpper = "GESTIONESPESE" Then
+                            ElseIf Path.GetFileName(fileDati).ToUpper.StartsWith("GESTIONESPESE") Then
                                 ' Expense files follow the same layout with the 14-character
                                 ' prefix "GestioneSpese ", so Substring(14, 2) of "GestioneSpese
                                 ' 07.xml" gives month 7.
@@ -802,8 +807,9 @@ Public Class Utilita
                 Next
             End With
         Next
+        ConfigurazioniSoftware.CurrentArchiveID = ActID
         ' The file is named after the current user's mail address and written in the Excel 97-2003
-        ' .xls format inside PercorsoFilesDB.
+        ' .xls format inside the current archive's PercorsoFilesDB.
         ws.SaveAs(ConfigurazioniSoftware.PercorsoFilesDB & ConfigurazioniSoftware.CurrentUser.Mail & ".xls", SpreadsheetGear.FileFormat.Excel8)
         GC.Collect()
         GC.WaitForPendingFinalizers()

@@ -70,6 +70,13 @@ Public Class BackupTest
         Assert.Equal(3, Premi(cfg, 802, DialogResult.OK, DialogResult.Yes, DialogResult.OK))
         Assert.Equal(Salvato, Contenuto(Dati))
         Assert.Equal(2, cfg.CurrentArchiveID)
+
+        ' A backup without an archive's folder leaves that archive as it is.
+        Directory.Delete(Path.Combine(cfg.CurrentOptions.PercorsoBackup, cfg.Constants.Application.NomeSoftware, "Dati2"), True)
+        ScriviSpese(cfg, 2025, 2, "gas")
+        Dim Mare As String = Contenuto(cfg.PercorsoFilesDB)
+        Assert.Equal(3, Premi(cfg, 802, DialogResult.OK, DialogResult.Yes, DialogResult.OK))
+        Assert.Equal(Mare, Contenuto(cfg.PercorsoFilesDB))
     End Sub
 
 End Class

@@ -102,7 +102,7 @@ Public Class CategorizzazioneTest
     End Sub
 
     <Fact>
-    Public Sub OK_WithAlsoAssignedChecked_ReplacesIncomeCategories()
+    Public Sub OK_WithAlsoAssignedChecked_ReplacesCategoriesOfTheLoadedIncomes()
         Dim cfg As ConfigurazioniSoftware = NuovaConfigurazione()
         Scrivi(Of EntrataClass)(cfg, "GestioneEntrate", 2025, "premio|Vecchia", "premio|", "stipendio|")
         Dim Tabella As New CategorieEntrateUtilizzate With {.ConfigurazioniSoftware = cfg}
@@ -112,6 +112,7 @@ Public Class CategorizzazioneTest
         Categorizza(cfg, Sub(f)
                              Mostra(f, cfg, 1)
                              Digita(f, 0, "Extra")
+                             Trova(Of MyComboBox)(f).SelectedIndex = 0
                              Trova(Of MyCheckBox)(f).Checked = True
                              Pulsante(f, cfg, 19).PerformClick()
                          End Sub, DialogResult.OK)

@@ -50,10 +50,13 @@ Public Class EliminazioneTest
     End Sub
 
     <Fact>
-    Public Sub AllPeriods_RemovesEveryYearAndBothTables()
+    Public Sub AllPeriods_RemovesEveryYearAndBothTablesAndKeepsOtherFiles()
         Dim cfg As ConfigurazioniSoftware = ConRecord()
+        Dim Logo As String = Path.Combine(cfg.PercorsoFilesDB, "files", "logo.png")
+        Directory.CreateDirectory(Path.GetDirectoryName(Logo))
+        File.WriteAllText(Logo, "")
         Elimina(cfg, Sub(f) Trova(Of MyCheckBox)(f).Checked = True, DialogResult.Yes, DialogResult.Yes)
-        Assert.Empty(Directory.GetDirectories(cfg.PercorsoFilesDB))
+        Assert.Equal(New String() {Logo}, Directory.GetFiles(cfg.PercorsoFilesDB, "*", SearchOption.AllDirectories))
         Assert.False(File.Exists(New SpeseUtilizzate With {.ConfigurazioniSoftware = cfg}.FileArchivio))
         Assert.False(File.Exists(New EntrateUtilizzate With {.ConfigurazioniSoftware = cfg}.FileArchivio))
     End Sub

@@ -17,15 +17,17 @@ Public Class EsportazioneTest
                   New SpesaClass With {.Data = New Date(2024, 3, 9), .Descrizione = "affitto", .Categoria = "Casa", .Consuntivo = 500, .Pagato = True, .Codice = 7, .Preventivo = 480}})
         FileXml.Scrivi(FileMese(cfg, "GestioneEntrate", 2025, 11), New List(Of EntrataClass) From {
                   New EntrataClass With {.Data = New Date(2025, 11, 27), .Descrizione = "stipendio", .Consuntivo = 1500}})
+        File.WriteAllText(Path.Combine(cfg.PercorsoFilesDB, "2024", "nota.txt"), "")
 
         Using Finestra As Utilita.Utilita = ApriUtilita(cfg)
             Dim Esporta As Button = Controlli(Finestra).OfType(Of Button).Single(Function(b) b.Text = "Esportazione completa archivi")
             Esporta.Visible = True
             Esporta.PerformClick()
         End Using
+        Assert.Equal(0, cfg.CurrentArchiveID)
 
         Dim Libro As HSSFWorkbook
-        Using Flusso As FileStream = File.OpenRead(Path.Combine(Dati, "Dati2", "mario@example.com.xls"))
+        Using Flusso As FileStream = File.OpenRead(Path.Combine(Dati, "Dati", "mario@example.com.xls"))
             Libro = New HSSFWorkbook(Flusso)
         End Using
         Assert.Equal({"Casa", "Mare"}, Enumerable.Range(0, Libro.NumberOfSheets).Select(Function(i) Libro.GetSheetName(i)))

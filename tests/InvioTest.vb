@@ -31,6 +31,7 @@ Public Class InvioTest
                     End Try
                 Next
                 Assert.True(Invia(cfg, DialogResult.Yes, DialogResult.OK).IsDisposed)
+                Assert.Equal(0, cfg.CurrentArchiveID)
                 Invia(cfg, DialogResult.Yes, DialogResult.OK)
             Finally
                 Ftp.Kill()
