@@ -40,7 +40,7 @@ Public Class Utilita
     Private ReadOnly FunzioniStringhe As New FunzioniComuni.FormattaStringhe
     Private ReadOnly FunzioniFiles As New FunzioniComuni.GestioneFiles
     Private FunzioniWeb As New FunzioniComuni.GestioneWeb
-    Private ReadOnly lblBilanciiAll As New MyLabel(1)
+    Private ReadOnly lblBilanciAll As New MyLabel(1)
     Private ReadOnly lblBilanciAnno As New MyLabel(1)
     Private ReadOnly lblBilanciMese As New MyLabel(1)
     Private ReadOnly panelBilanci As New MyPanel
@@ -112,10 +112,10 @@ Public Class Utilita
             .PosizioneColonna = 1
             panelBilanci.Controls.Add(chkBilanciAll)
         End With
-        With lblBilanciiAll
+        With lblBilanciAll
             .IndiceDescrizione = 732
             .PosizioneRiga = chkBilanciAll.PosizioneRiga
-            panelBilanci.Controls.Add(lblBilanciiAll)
+            panelBilanci.Controls.Add(lblBilanciAll)
         End With
 
         With lblBilanciMese
@@ -258,7 +258,7 @@ Public Class Utilita
         ' *************************
         ' *  Imposto la Form
         ' *************************
-        lblBilanciiAll.Left = CInt(chkBilanciAll.Left + chkBilanciAll.Width + 10 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo)
+        lblBilanciAll.Left = CInt(chkBilanciAll.Left + chkBilanciAll.Width + 10 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo)
         txtBilanciAnno.Text = CStr(Now.Date.Year)
         panelBilanci.Left = CInt(10 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo)
         ' Every action button takes the panel's width and left edge, so they line up under the
@@ -753,16 +753,16 @@ Public Class Utilita
                 .Cells(SpeRow, EntIncID + SpeColsOffSet + 1).Value = "Spesa Codice Config"
                 .Cells(SpeRow, EntIncID + SpeColsOffSet + 2).Value = "Spesa Preventivo"
                 SpeRow += 1
-                For Each diretory As String In Directory.GetDirectories(ConfigurazioniSoftware.PercorsoFilesDB)
+                For Each cartella As String In Directory.GetDirectories(ConfigurazioniSoftware.PercorsoFilesDB)
                     ' InStrRev is 1-based and Substring is 0-based, so the position of the last
                     ' path separator, the one GetDirectories joins with, is exactly where the
                     ' folder name starts. For "/Db/15", InStrRev gives 4 and Substring(4) gives
                     ' "15". Only folders with a numeric name are read as years.
-                    If IsNumeric(diretory.Substring(InStrRev(diretory, Path.DirectorySeparatorChar))) Then
-                        Dim Year As Integer = CInt(diretory.Substring(InStrRev(diretory, Path.DirectorySeparatorChar)))
+                    If IsNumeric(cartella.Substring(InStrRev(cartella, Path.DirectorySeparatorChar))) Then
+                        Dim Year As Integer = CInt(cartella.Substring(InStrRev(cartella, Path.DirectorySeparatorChar)))
                         ' Only files whose names start with GestioneEntrate or GestioneSpese, in
                         ' any case, are read. Other files in a year folder are skipped.
-                        For Each fileDati As String In Directory.GetFiles(diretory)
+                        For Each fileDati As String In Directory.GetFiles(cartella)
                             If Path.GetFileName(fileDati).ToUpper.StartsWith("GESTIONEENTRATE") Then
                                 ' Income file names are "GestioneEntrate " followed by a
                                 ' two-character month, so the month starts at index 16 (15 letters
