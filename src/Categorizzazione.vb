@@ -380,15 +380,15 @@ Public Class Categorizzazione
 
         Dim categorie As New Dictionary(Of String, String)
 
-        For Each drvw As DataRow In Me.dtCategorieGrid.Rows
+        For Each riga As DataRow In Me.dtCategorieGrid.Rows
             ' Rows with a blank category are skipped, so clearing a cell never clears a
             ' category on stored records. If a description appears twice, the first row wins.
-            If drvw("Categoria") IsNot DBNull.Value AndAlso drvw("Categoria").ToString.TrimEnd.Length > 0 Then
+            If riga("Categoria") IsNot DBNull.Value AndAlso riga("Categoria").ToString.TrimEnd.Length > 0 Then
                 ' Keys are lowercased with surrounding blanks removed, the same way each stored
                 ' record's description is looked up below. Both sides must be normalised alike
                 ' or records stop matching.
-                If Not categorie.ContainsKey(drvw("Descrizione").ToString.ToLower.Trim) Then
-                    categorie.Add(drvw("Descrizione").ToString.ToLower.Trim, drvw("Categoria").ToString.TrimEnd)
+                If Not categorie.ContainsKey(riga("Descrizione").ToString.ToLower.Trim) Then
+                    categorie.Add(riga("Descrizione").ToString.ToLower.Trim, riga("Categoria").ToString.TrimEnd)
                 End If
             End If
         Next
@@ -437,14 +437,13 @@ Public Class Categorizzazione
 
             ' Ricorrenze
 
-            Dim GestioneSpeseUtilizzate As New CategorieSpeseUtilizzate
-            GestioneSpeseUtilizzate.ConfigurazioniSoftware = ConfigurazioniSoftware
+            Dim GestioneCategorieSpeseUtilizzate As New CategorieSpeseUtilizzate
+            GestioneCategorieSpeseUtilizzate.ConfigurazioniSoftware = ConfigurazioniSoftware
             ' Old categories are removed from the usage table before the new ones are added,
-            ' and nothing is written until SaveTable. This local has the same name as the form
-            ' field but a different type, and the field is not touched here.
-            GestioneSpeseUtilizzate.RemoveRicorrenza(spese_RemoveRicorrenza)
-            GestioneSpeseUtilizzate.AddRicorrenza(spese)
-            GestioneSpeseUtilizzate.SaveTable()
+            ' and nothing is written until SaveTable.
+            GestioneCategorieSpeseUtilizzate.RemoveRicorrenza(spese_RemoveRicorrenza)
+            GestioneCategorieSpeseUtilizzate.AddRicorrenza(spese)
+            GestioneCategorieSpeseUtilizzate.SaveTable()
 
         Else
             ' entrate
@@ -477,11 +476,11 @@ Public Class Categorizzazione
             Next
             GestioneEntrate.Save(entrate)
 
-            Dim GestioneEntrateUtilizzate As New CategorieEntrateUtilizzate
-            GestioneEntrateUtilizzate.ConfigurazioniSoftware = ConfigurazioniSoftware
-            GestioneEntrateUtilizzate.RemoveRicorrenza(entrate_RemoveRicorrenza)
-            GestioneEntrateUtilizzate.AddRicorrenza(entrate)
-            GestioneEntrateUtilizzate.SaveTable()
+            Dim GestioneCategorieEntrateUtilizzate As New CategorieEntrateUtilizzate
+            GestioneCategorieEntrateUtilizzate.ConfigurazioniSoftware = ConfigurazioniSoftware
+            GestioneCategorieEntrateUtilizzate.RemoveRicorrenza(entrate_RemoveRicorrenza)
+            GestioneCategorieEntrateUtilizzate.AddRicorrenza(entrate)
+            GestioneCategorieEntrateUtilizzate.SaveTable()
 
         End If
 
