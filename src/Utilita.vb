@@ -718,7 +718,7 @@ Public Class Utilita
                 .Cells(RowIndex, 7).Value = "RipetiOgni"
                 .Cells(RowIndex, 8).Value = "DataFine"
                 RowIndex += 1
-                For Each Movimento As MovimentoConfiguratoClass In MovConfigura.Load(CType(0, TipoMovimentoClass), "")
+                For Each Movimento As MovimentoConfiguratoClass In MovConfigura.Load(TipoMovimentoClass.Spesa, "")
                     .Cells(RowIndex, 1).Value = Movimento.Codice
                     .Cells(RowIndex, 2).Value = Movimento.Descrizione
                     .Cells(RowIndex, 3).Value = Movimento.Importo
