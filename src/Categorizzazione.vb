@@ -298,8 +298,7 @@ Public Class Categorizzazione
             GestioneMovimentiConfigura.ConfigurazioniSoftware = Me.ConfigurazioniSoftware
             ' Configured movements only add descriptions not yet in use, and their count stays
             ' empty. This step exists only for expenses.
-            Dim movimenti As List(Of MovimentoConfiguratoClass) = GestioneMovimentiConfigura.Load(TipoMovimentoClass.Spesa, "")
-            For Each movimento In movimenti
+            For Each movimento In GestioneMovimentiConfigura.Load(TipoMovimentoClass.Spesa, "")
                 Dim searchDescrizione = New DataView(Me.dtCategorieGrid, "Descrizione = '" & movimento.Descrizione.ToLower().Trim().Replace("'", "''") & "'", String.Empty, DataViewRowState.CurrentRows)
                 If searchDescrizione.Count = 0 Then
                     ' Rows.Add() with no arguments appends an empty row and returns it, so

@@ -373,10 +373,8 @@ Public Class Utilita
                     ' To delete everything, every subfolder of the data path is scanned. Files
                     ' whose names begin with GestioneEntrate or GestioneSpese, in any case, are
                     ' removed, and a folder is removed only once it holds no files.
-                    Dim dirSubEntries() As String = Directory.GetDirectories(ConfigurazioniSoftware.PercorsoFilesDB)
-                    For Each DirEntry As String In dirSubEntries
-                        Dim FileSubEntries() As String = Directory.GetFiles(DirEntry)
-                        For Each FileEntry As String In FileSubEntries
+                    For Each DirEntry As String In Directory.GetDirectories(ConfigurazioniSoftware.PercorsoFilesDB)
+                        For Each FileEntry As String In Directory.GetFiles(DirEntry)
                             If Path.GetFileName(FileEntry).ToUpper.StartsWith("GESTIONEENTRATE") OrElse Path.GetFileName(FileEntry).ToUpper.StartsWith("GESTIONESPESE") Then
                                 FunzioniFiles.File.Delete(FileEntry)
                             End If
@@ -470,8 +468,7 @@ Public Class Utilita
                 End If
                 If Not FunzioniFiles.Directory.TestaEsistenza(cartellaSelezionata) Then
                     Dim ActID As Integer = ConfigurazioniSoftware.CurrentArchiveID
-                    Dim Archiviolist As List(Of ArchivioClass) = GestioneArchivi.Load(True, False)
-                    For Each Archivio As ArchivioClass In Archiviolist
+                    For Each Archivio As ArchivioClass In GestioneArchivi.Load(True, False)
                         ConfigurazioniSoftware.CurrentArchiveID = Archivio.ID
                         ' Archive 0 is copied to "Dati" and any other archive to "Dati" followed
                         ' by its ID, so ID 3 goes to "Dati3". Restore reads back the same names.
@@ -528,8 +525,7 @@ Public Class Utilita
                     ' read, then set back to the value it held before the loop, so the program
                     ' stays on the same archive.
                     Dim ActID As Integer = ConfigurazioniSoftware.CurrentArchiveID
-                    Dim Archiviolist As List(Of ArchivioClass) = GestioneArchivi.Load(True, False)
-                    For Each Archivio As ArchivioClass In Archiviolist
+                    For Each Archivio As ArchivioClass In GestioneArchivi.Load(True, False)
                         ConfigurazioniSoftware.CurrentArchiveID = Archivio.ID
                         Dim DirDati As String = cartellaSelezionata & "\Dati"
                         If Archivio.ID <> 0 Then
@@ -595,8 +591,7 @@ Public Class Utilita
                     Dim GestioneArchivi As New Archivi
                     GestioneArchivi.ConfigurazioniSoftware = ConfigurazioniSoftware
                     Dim ActID As Integer = ConfigurazioniSoftware.CurrentArchiveID
-                    Dim Archiviolist As List(Of ArchivioClass) = GestioneArchivi.Load(True, False)
-                    For Each Archivio As ArchivioClass In Archiviolist
+                    For Each Archivio As ArchivioClass In GestioneArchivi.Load(True, False)
                         ConfigurazioniSoftware.CurrentArchiveID = Archivio.ID
                         Dim DirDati As String = dati & "/dati"
                         ' For each archive with a non-zero ID, the connection is closed and a new
@@ -768,8 +763,7 @@ Public Class Utilita
                                 ' two-character month, so the month starts at index 16 (15 letters
                                 ' and a space). "GestioneEntrate 07.xml" gives 7.
                                 Dim Month As Integer = CInt(Path.GetFileName(fileDati).Substring(16, 2))
-                                Dim EntrateList As List(Of EntrataClass) = Entrate.Load(Month, Year, Month, Year, True, False)
-                                For Each Entrata As EntrataClass In EntrateList
+                                For Each Entrata As EntrataClass In Entrate.Load(Month, Year, Month, Year, True, False)
                                     .Cells(EntRow, EntColID).Value = Year.ToString.Trim & "-" & Month.ToString.Trim.PadLeft(2, "0"c) & "-" & Entrata.Data.Day.ToString.Trim.PadLeft(2, "0"c)
                                     .Cells(EntRow, EntDesID).Value = Entrata.Descrizione
                                     .Cells(EntRow, EntCatID).Value = Entrata.Categoria
@@ -786,8 +780,7 @@ Public Class Utilita
                                 ' prefix "GestioneSpese ", so Substring(14, 2) of "GestioneSpese
                                 ' 07.xml" gives month 7.
                                 Dim Month As Integer = CInt(Path.GetFileName(fileDati).Substring(14, 2))
-                                Dim SpeseList As List(Of SpesaClass) = Spese.Load(Month, Year, Month, Year, True, False, True)
-                                For Each Spesa As SpesaClass In SpeseList
+                                For Each Spesa As SpesaClass In Spese.Load(Month, Year, Month, Year, True, False, True)
                                     .Cells(SpeRow, EntColID + SpeColsOffSet).Value = Year.ToString.Trim & "-" & Month.ToString.Trim.PadLeft(2, "0"c) & "-" & Spesa.Data.Day.ToString.Trim.PadLeft(2, "0"c)
                                     .Cells(SpeRow, EntDesID + SpeColsOffSet).Value = Spesa.Descrizione
                                     .Cells(SpeRow, EntCatID + SpeColsOffSet).Value = Spesa.Categoria
